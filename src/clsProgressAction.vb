@@ -121,6 +121,20 @@ Public Class clsProgressAction
 
 
 	Private m_PWWindow As IPACTwareWindow
+	Private m_ProgressControl As ctrlProgress
+
+	''' <summary>
+	''' The progress control of the window: its Cancel button cancels the action, so the next
+	''' SetState returns False.
+	''' </summary>
+	Public Sub OnProgressControlInitialised(ctrl As ctrlProgress)
+		m_ProgressControl = ctrl
+		AddHandler m_ProgressControl.btCancel.Click, AddressOf ProgressControl_Cancel
+	End Sub
+
+	Private Sub ProgressControl_Cancel(sender As Object, e As System.EventArgs)
+		m_Cancel = True
+	End Sub
 
 	Public Sub Window_Loaded(sender As Object, e As PACTwareEventWindowArgs)
 		If IsDisposed Then Exit Sub

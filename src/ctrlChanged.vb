@@ -60,7 +60,7 @@ Public Class ctrlChanged
     End Sub
 
     Private Sub btHelp_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btHelp.Click
-        System.Windows.Forms.Help.ShowHelp(Me, QuaneVelSystemInformation.Path & MainLanguage.Helpfile, "PWHandbuch4.htm#pgfId=48015") ' HELP
+        System.Windows.Forms.Help.ShowHelp(Me, PACTwareSystemInformation.Path & MainLanguage.Helpfile, "PWHandbuch4.htm#pgfId=48015") ' HELP
     End Sub
 
 #Region " OnLoad "

@@ -1,0 +1,6 @@
+' SKELETON — replaced by the real class (issue 8).
+Friend Class clsProjectDownloadHelper
+    Friend Shared Sub FactoryStart(idlist As String(), invokeid As String, childflag As Boolean, verbose As Boolean, result As PWUtil5.AsyncResult(Of Boolean), singlenodeflag As Boolean)
+        result.SetAsCompleted(New NotImplementedException, False)
+    End Sub
+End Class
