@@ -478,7 +478,7 @@ Public Class clsPlant : Inherits clsPWBase
             If (parent Is previous) Then
               previous = Nothing
             Else
-              result = (Not parent.Children.Contains(ar.Result2))
+              result = parent.Children.Contains(ar.Result2)
             End If
           End If
         Else
@@ -644,7 +644,7 @@ Public Class clsPlant : Inherits clsPWBase
         If (result) Then
 
           'Set new parent'-node
-          If (newparent IsNot Nothing) AndAlso (newparent IsNot node.Parent) Then
+          If (newparent IsNot node.Parent) Then
             ' The node is detached from its current parent only when the new parent differs from
             ' it.
             CType(node, clsPlantNode).RemoveParent()
@@ -655,16 +655,17 @@ Public Class clsPlant : Inherits clsPWBase
             SyncLock (Me.m_PlantCollection)
               Dim count As Integer = -1
 
-              'Find the position of the node
+              'Remove root node
+              Me.m_PlantCollection.Remove(node)
+
+              'Find 'newprevious'-node, -1 when Nothing: the node goes right after it
               For i As Integer = 0 To Me.m_PlantCollection.Count - 1
-                If (Me.m_PlantCollection(i) Is node) Then
+                If (Me.m_PlantCollection(i) Is newprevious) Then
                   count = i
                   Exit For
                 End If
               Next
 
-              'Remove root node
-              Me.m_PlantCollection.Remove(node)
               Me.m_PlantCollection.Insert(count + 1, node)
             End SyncLock
           Else

@@ -27,6 +27,7 @@ Friend MustInherit Class clsProjectHelperBase
     Private m_Progress As Long = 0
     Private m_ErrorCol As New List(Of String)
     Private m_Failed As Boolean = False
+    Private m_Finished As Boolean = False
     Private m_LockObject As New Object
 #End Region
 
@@ -191,14 +192,13 @@ Friend MustInherit Class clsProjectHelperBase
     End Sub
 
     Private Sub CancelNodes()
-        Dim nodes As List(Of IPACTwareProjectNode)
+        ' The cancels are reported under the lock, so the chain cannot finish before them.
         SyncLock m_NodeList
-            nodes = New List(Of IPACTwareProjectNode)(m_NodeList)
+            For Each nd As IPACTwareProjectNode In m_NodeList
+                OnCancelNode(nd)
+            Next nd
             m_NodeList.Clear()
         End SyncLock
-        For Each nd As IPACTwareProjectNode In nodes
-            OnCancelNode(nd)
-        Next nd
     End Sub
 #End Region
 
@@ -224,6 +224,10 @@ Friend MustInherit Class clsProjectHelperBase
     Protected Sub OnFinished(sender As Object, exception As Exception)
         Try
             PWDebug.TraceIn()
+            SyncLock m_LockObject
+                If m_Finished Then Exit Sub
+                m_Finished = True
+            End SyncLock
             If m_ProgressAction IsNot Nothing Then
                 m_ProgressAction.UnloadWindow()
             End If
