@@ -5,7 +5,8 @@ Imports Microsoft.Win32
 Friend Class KernelHost
     Implements IDisposable
 
-    Public Const RegistryPath As String = "Software\PWBOTests"
+    ''' <summary>One registry path a test process, so that test runs side by side do not meet.</summary>
+    Public Shared ReadOnly RegistryPath As String = "Software\PWBOTests" & Process.GetCurrentProcess.Id
 
     Public ReadOnly Folder As String
     Public ReadOnly UIKernel As New Frame.clsUIKernel
@@ -74,5 +75,6 @@ Friend Class KernelHost
             If Not window.IsClosed Then window.CloseByUser()
         Next
         Kernel.Dispose()
+        Registry.LocalMachine.DeleteSubKeyTree(RegistryPath, False)
     End Sub
 End Class
