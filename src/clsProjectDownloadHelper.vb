@@ -8,7 +8,8 @@ Imports PWID.Intern.Interfaces
 
 ''' <summary>
 ''' Downloads the listed nodes strictly one at a time. Each download's completion callback starts
-''' the next one. A node that is not connected can be connected first.
+''' the next one. A node that is not connected can be connected first. The upload helper takes
+''' the same course and overrides the node action and its messages.
 ''' </summary>
 Friend Class clsProjectDownloadHelper
     Inherits clsProjectHelperBase
@@ -26,7 +27,7 @@ Friend Class clsProjectDownloadHelper
             result.SetAsCompleted(ex, False)
         End Try
     End Sub
-    Private Sub New(idlist As String(), invokeid As String, childflag As Boolean, verbose As Boolean, result As AsyncResult(Of Boolean), singlenodeflag As Boolean)
+    Protected Sub New(idlist As String(), invokeid As String, childflag As Boolean, verbose As Boolean, result As AsyncResult(Of Boolean), singlenodeflag As Boolean)
         ' childflag only selects how the node list is expanded: with children or with parents.
         MyBase.New(idlist, invokeid, verbose, result, IIf(childflag, enumAddNodeListMode.Children, enumAddNodeListMode.Parents), singlenodeflag)
     End Sub
@@ -38,10 +39,10 @@ Friend Class clsProjectDownloadHelper
 
         ' DefaultButton2 makes "No" the default, so pressing Enter does not stop the download.
         ' Only an explicit Yes allows stopping.
-        If ShowMessage(206, MsgBoxStyle.YesNo Or MsgBoxStyle.Question Or MsgBoxStyle.DefaultButton2, 0, "") = MsgBoxResult.Yes Then
+        If ShowMessage(MsgStopId, MsgBoxStyle.YesNo Or MsgBoxStyle.Question Or MsgBoxStyle.DefaultButton2, 0, "") = MsgBoxResult.Yes Then
             retval = True
             ' A node still running may be left without waiting for it.
-            If CurrentNode IsNot Nothing AndAlso ShowMessage(218, MsgBoxStyle.YesNo Or MsgBoxStyle.Question, 0, "") = MsgBoxResult.Yes Then
+            If CurrentNode IsNot Nothing AndAlso ShowMessage(MsgStopNotPossibleId, MsgBoxStyle.YesNo Or MsgBoxStyle.Question, 0, "") = MsgBoxResult.Yes Then
                 StopWithoutWaiting()
             End If
         End If
@@ -56,9 +57,9 @@ Friend Class clsProjectDownloadHelper
     End Function
 
     Protected Overrides Sub OnCancelNode(node As IPACTwareProjectNode)
-        ' A cancelled node is reported as not downloaded and recorded as an error.
-        DirectCast(modGlobalVariables.PWBO.Project, clsProject).OnDownloadNode(InvokeId, node, False, Nothing)
-        AddError("Download canceled", node, False)
+        ' A cancelled node is reported as failed and recorded as an error.
+        OnTransferNode(node, False, Nothing)
+        AddError(ActionName & " canceled", node, False)
     End Sub
 
     Protected Overrides Sub StartAction()
@@ -69,7 +70,7 @@ Friend Class clsProjectDownloadHelper
             Dim exception As Exception = Nothing
 
             Try
-                exception = StartAction(modGlobalVariables.MainLanguage.GetString(TypeName(Me), "Download", "Download"))
+                exception = StartAction(modGlobalVariables.MainLanguage.GetString(TypeName(Me), ActionName, ActionName))
             Catch ex As Exception
                 exception = ex
             End Try
@@ -119,7 +120,7 @@ Friend Class clsProjectDownloadHelper
                 ' Skipped nodes are reported as successful. Events are raised after the list lock
                 ' is released.
                 For Each nd As IPACTwareProjectNode In retlist
-                    DirectCast(modGlobalVariables.PWBO.Project, clsProject).OnDownloadNode(InvokeId, nd, True, Nothing)
+                    OnTransferNode(nd, True, Nothing)
                 Next nd
 
                 If vNd Is Nothing Then
@@ -139,7 +140,7 @@ Friend Class clsProjectDownloadHelper
                     Exit Do
                 Else
                     ' Not connected and not to be connected: the node fails, the next is taken.
-                    DirectCast(modGlobalVariables.PWBO.Project, clsProject).OnDownloadNode(InvokeId, vNd, False, Nothing)
+                    OnTransferNode(vNd, False, Nothing)
                     AddError("Not connected", vNd, False)
                 End If
             Loop
@@ -166,11 +167,11 @@ Friend Class clsProjectDownloadHelper
             If connectflag Then
                 CurrentResult = DirectCast(vNd, PWID.Intern.Interfaces.IPACTwareProjectNodeInt).BeginConnect(InvokeId, Verbose, AddressOf ProjectNode_Connect, Nothing)
             Else
-                CurrentResult = DirectCast(vNd, PWID.Intern.Interfaces.IPACTwareProjectNodeInt).BeginDownload(InvokeId, Verbose, AddressOf ProjectNode_Download, Nothing)
+                CurrentResult = BeginTransfer(vNd, AddressOf ProjectNode_Transfer)
             End If
             If CurrentResult Is Nothing Then
                 CurrentNode = Nothing
-                ex = New PACTwareException("Unexpected error " & IIf(connectflag, "BeginConnect", "BeginDownload") & " does not return a result")
+                ex = New PACTwareException("Unexpected error " & IIf(connectflag, "BeginConnect", "Begin" & ActionName) & " does not return a result")
             End If
         End SyncLock
 
@@ -212,7 +213,39 @@ Friend Class clsProjectDownloadHelper
     End Sub
 #End Region 'Download
 
+#Region "Download, overridden by upload"
+    Protected Overridable ReadOnly Property ActionName As String
+        Get
+            Return "Download"
+        End Get
+    End Property
+
+    Protected Overridable Function BeginTransfer(node As IPACTwareProjectNodeInt, callback As AsyncCallback) As IAsyncResult
+        Return node.BeginDownload(InvokeId, Verbose, callback, Nothing)
+    End Function
+
+    Protected Overridable Sub EndTransfer(node As IPACTwareProjectNodeInt, result As IAsyncResult)
+        node.EndDownload(result)
+    End Sub
+
+    Protected Overridable Sub OnTransferNode(node As IPACTwareProjectNode, success As Boolean, exception As Exception)
+        DirectCast(modGlobalVariables.PWBO.Project, clsProject).OnDownloadNode(InvokeId, node, success, exception)
+    End Sub
+#End Region
+
 #Region "implements Language"
+    Protected Overridable ReadOnly Property MsgStopId As Short
+        Get
+            Return 206
+        End Get
+    End Property
+
+    Protected Overridable ReadOnly Property MsgStopNotPossibleId As Short
+        Get
+            Return 218
+        End Get
+    End Property
+
     Protected Overrides ReadOnly Property MsgProjectListActionErrorId As Short
         Get
             Return 227
@@ -260,7 +293,7 @@ Friend Class clsProjectDownloadHelper
                         End If
                     Else
                         ' A failed connect counts as the node's failure.
-                        DirectCast(modGlobalVariables.PWBO.Project, clsProject).OnDownloadNode(InvokeId, vNd, False, exception)
+                        OnTransferNode(vNd, False, exception)
                         DownloadNextNode(exception)
                     End If
                 End If
@@ -275,7 +308,7 @@ Friend Class clsProjectDownloadHelper
     ''' Called when download is completed
     ''' </summary>
     ''' <param name="result"></param>
-    Private Sub ProjectNode_Download(ByVal result As IAsyncResult)
+    Private Sub ProjectNode_Transfer(ByVal result As IAsyncResult)
         Try
             PWDebug.TraceIn()
 
@@ -296,13 +329,13 @@ Friend Class clsProjectDownloadHelper
                 If vNd IsNot Nothing Then
                     'complete download
                     Try
-                        vNd.EndDownload(result)
+                        EndTransfer(vNd, result)
                     Catch ex As Exception
                         exception = ex
                     End Try
 
                     'start next node
-                    DirectCast(modGlobalVariables.PWBO.Project, clsProject).OnDownloadNode(InvokeId, vNd, exception Is Nothing, exception)
+                    OnTransferNode(vNd, exception Is Nothing, exception)
                     DownloadNextNode(exception)
                 End If
             End If
