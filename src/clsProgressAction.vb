@@ -124,8 +124,8 @@ Public Class clsProgressAction
 	Private m_ProgressControl As ctrlProgress
 
 	''' <summary>
-	''' The progress control of the window: its Cancel button cancels the action, so the next
-	''' SetState returns False.
+	''' The progress control of the window: its Cancel button asks the action whether to stop, as
+	''' closing the window does; when it stops, the next SetState returns False.
 	''' </summary>
 	Public Sub OnProgressControlInitialised(ctrl As ctrlProgress)
 		m_ProgressControl = ctrl
@@ -133,7 +133,7 @@ Public Class clsProgressAction
 	End Sub
 
 	Private Sub ProgressControl_Cancel(sender As Object, e As System.EventArgs)
-		m_Cancel = True
+		m_Cancel = m_ActionCallback.Invoke(CALLBACK_TYPE.STOPVALID, m_CallbackData)
 	End Sub
 
 	Public Sub Window_Loaded(sender As Object, e As PACTwareEventWindowArgs)
