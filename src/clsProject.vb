@@ -1278,7 +1278,9 @@ Public Class clsProject
                             For Each nodeid As String In ids
                                 ' The key is the node id and the value is the invoke id, which is
                                 ' what NodeDestroyed reads. Only the listed ids are registered;
-                                ' nothing else in this class adds entries.
+                                ' nothing else in this class adds entries. An entry left by a
+                                ' removal that did not happen is replaced.
+                                m_DelRefIdCol.Remove(nodeid)
                                 m_DelRefIdCol.Add(param.InvokeId, nodeid, Nothing, Nothing)
                             Next
                         End SyncLock

@@ -28,9 +28,22 @@ Friend Class clsProjectDisconnectHelper
     End Sub
     Private Sub New(idlist As String(), invokeid As String, verbose As Boolean, result As AsyncResult(Of Boolean), singlenodeflag As Boolean)
         MyBase.New(idlist, invokeid, verbose, result, enumAddNodeListMode.Children, singlenodeflag)
-        ' The list has each node before its descendants; reversed, every child is disconnected
-        ' before its parent.
-        NodeList.Reverse()
+        ' Rebuilt with every node after all its descendants, so every child is disconnected
+        ' before its parent, also when the id list names a child before its parent.
+        Dim ordered As New List(Of IPACTwareProjectNode)
+        For Each nd As IPACTwareProjectNode In NodeList
+            AddChildrenFirst(nd, ordered)
+        Next nd
+        NodeList.Clear()
+        NodeList.AddRange(ordered)
+    End Sub
+
+    Private Shared Sub AddChildrenFirst(node As IPACTwareProjectNode, ordered As List(Of IPACTwareProjectNode))
+        If ordered.Contains(node) Then Exit Sub
+        For Each child As IPACTwareProjectNode In node.Children
+            AddChildrenFirst(child, ordered)
+        Next child
+        ordered.Add(node)
     End Sub
 #End Region 'Constructor/finalize
 
