@@ -165,17 +165,20 @@ Partial Public Class clsPWBO
     Private Sub ActionSetSelectedClipboardNode(ByVal state As Object)
         Try
             PWDebug.TraceIn()
-            Dim param As ActionParameterResult1(Of IPACTwareClipboardNode) = state
-            m_SelectedClipboardNode = param.Result1
-            CType(param.AsyncResult, AsyncResult(Of Boolean)).SetAsCompleted(True, False)
+            CType(DirectCast(state, ActionParameter).AsyncResult, AsyncResult(Of Boolean)).SetAsCompleted(True, False)
             PWDebug.TraceOut()
         Catch ex As Exception
             PWDebug.ShowException(ex)
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The node is taken at the call, so the selections of the clipboard, which are not awaited,
+    ''' keep the order of their calls.
+    ''' </summary>
     Public Function BeginSetSelectedClipboardNode(ByVal invokeid As String, ByVal node As IPACTwareClipboardNode, ByVal callback As AsyncCallback, ByVal state As Object) As IAsyncResult Implements IPACTwareKernel.BeginSetSelectedClipboardNode
-        Return AsyncResultFactory.StartAction(New ActionParameterResult1(Of IPACTwareClipboardNode)(New AsyncResult(Of Boolean)(callback, state), invokeid, node), AddressOf ActionSetSelectedClipboardNode)
+        m_SelectedClipboardNode = node
+        Return AsyncResultFactory.StartAction(New ActionParameter(New AsyncResult(Of Boolean)(callback, state), invokeid), AddressOf ActionSetSelectedClipboardNode)
     End Function
 
     Public Function EndSetSelectedClipboardNode(ByVal asyncResult As IAsyncResult) As Boolean Implements IPACTwareKernel.EndSetSelectedClipboardNode
