@@ -130,6 +130,14 @@ Friend MustInherit Class clsProjectHelperBase
     ''' </summary>
     Protected Property CurrentNode As IPACTwareProjectNode
     Protected Property CurrentResult As IAsyncResult
+    ''' <summary>
+    ''' True once an error, not only a warning, was recorded.
+    ''' </summary>
+    Protected ReadOnly Property Failed As Boolean
+        Get
+            Return m_Failed
+        End Get
+    End Property
 #End Region
 
 #Region "To implement"

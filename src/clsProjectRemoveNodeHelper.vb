@@ -19,10 +19,6 @@ Friend Class clsProjectRemoveNodeHelper
     ''' The transaction to end before finishing; "" once it is ended.
     ''' </summary>
     Private m_TransId As String
-    ''' <summary>
-    ''' Set with every error recorded, so that the transaction ends as failed.
-    ''' </summary>
-    Private m_ErrorFlag As Boolean = False
 #End Region
 
 #Region "Constructor/finalize"
@@ -61,7 +57,6 @@ Friend Class clsProjectRemoveNodeHelper
 
     Protected Overrides Sub OnCancelNode(node As IPACTwareProjectNode)
         ' A cancelled node stays in the project and is recorded as an error.
-        m_ErrorFlag = True
         AddError("Remove canceled", node, False)
     End Sub
 
@@ -158,7 +153,6 @@ Friend Class clsProjectRemoveNodeHelper
                     End SyncLock
 
                     If ex IsNot Nothing Then
-                        m_ErrorFlag = True
                         AddError("Exception: " & ex.Message, Nothing, False)
                         exception = ex
                     End If
@@ -180,7 +174,7 @@ Friend Class clsProjectRemoveNodeHelper
     ''' </summary>
     Private Sub EndTransaction(exception As Exception)
         If m_TransId <> "" Then
-            modGlobalVariables.PWBOPriv.DoTransactionEnd(m_TransId, exception Is Nothing AndAlso Not m_ErrorFlag)
+            modGlobalVariables.PWBOPriv.DoTransactionEnd(m_TransId, exception Is Nothing AndAlso Not Failed)
             m_TransId = ""
         End If
     End Sub
@@ -223,7 +217,6 @@ Friend Class clsProjectRemoveNodeHelper
                         vNd.EndRemove(result)
                     Catch ex As Exception
                         ' The failure is listed in the final message; the next node follows.
-                        m_ErrorFlag = True
                         AddError(ex.Message, vNd, False)
                     End Try
 
