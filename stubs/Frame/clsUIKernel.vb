@@ -147,9 +147,7 @@ Public Class clsUIKernel
     Private Shared Function DefaultAnswer(ByVal buttons As PACTwareEnumMessageTypes) As PACTwareEnumMessageReturn
         Dim second As Boolean = (buttons And PACTwareEnumMessageTypes.DefaultButton2) <> 0
         Select Case buttons And 7
-            Case PACTwareEnumMessageTypes.OKCancel
-                Return If(second, PACTwareEnumMessageReturn.Cancel, PACTwareEnumMessageReturn.OK)
-            Case PACTwareEnumMessageTypes.YesNoCancel, PACTwareEnumMessageTypes.YesNo
+            Case PACTwareEnumMessageTypes.YesNo
                 Return If(second, PACTwareEnumMessageReturn.No, PACTwareEnumMessageReturn.Yes)
             Case Else
                 Return PACTwareEnumMessageReturn.OK

@@ -5,8 +5,6 @@ Namespace Enumerations
     <Flags>
     Public Enum PACTwareEnumMessageTypes
         PACTwareMessageOK = 0
-        OKCancel = 1
-        YesNoCancel = 3
         YesNo = 4
         Err = 16
         Question = 32
@@ -18,7 +16,6 @@ Namespace Enumerations
     ''' <summary>Message box answer; the values are those of MsgBoxResult.</summary>
     Public Enum PACTwareEnumMessageReturn
         OK = 1
-        Cancel = 2
         Yes = 6
         No = 7
     End Enum

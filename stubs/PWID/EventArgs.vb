@@ -41,18 +41,10 @@ Namespace EventArgs
 
     Public Class PACTwareEventAddPlantNodeValidArgs
         Inherits PACTwareEventCancelBaseArgs
-        Private m_Caption As String
 
         Public Sub New(ByVal invokeid As String, ByVal parent As IPACTwarePlantNode, ByVal previous As IPACTwarePlantNode, ByVal caption As String, ByVal icon As System.Drawing.Icon, ByVal projnode As IPACTwareProjectNode)
             MyBase.New(invokeid)
-            m_Caption = caption
         End Sub
-
-        Public ReadOnly Property Caption As String
-            Get
-                Return m_Caption
-            End Get
-        End Property
     End Class
 
     Public Class PACTwareEventRemovePlantNodeValidArgs
@@ -76,12 +68,10 @@ Namespace EventArgs
         Inherits PACTwareEventBaseArgs
         Private m_InvokeId As String
         Private m_Success As Boolean
-        Private m_Exception As Exception
 
         Public Sub New(ByVal invokeid As String, ByVal success As Boolean, ByVal exception As Exception)
             m_InvokeId = invokeid
             m_Success = success
-            m_Exception = exception
         End Sub
 
         Public ReadOnly Property InvokeId As String
@@ -93,12 +83,6 @@ Namespace EventArgs
         Public ReadOnly Property Success As Boolean
             Get
                 Return m_Success
-            End Get
-        End Property
-
-        Public ReadOnly Property Exception As Exception
-            Get
-                Return m_Exception
             End Get
         End Property
     End Class
