@@ -115,7 +115,7 @@ Friend Module modMessage
                 Case MSG_STOP_UPLOAD
                     strDesc = "Wollen Sie den Upload abbrechen?"
                 Case MSG_STOP_UPLOAD_NOT_POSSIBLE
-                    strDesc = "Der Upload konnte nicht abgebrochen werden. Wollen Sie den Download trotzdem stoppen ohne auf eine Meldung des DTMs zu warten?"
+                    strDesc = "Der Upload konnte nicht abgebrochen werden. Wollen Sie den Upload trotzdem stoppen ohne auf eine Meldung des DTMs zu warten?"
                 Case MSG_KILL_NODE
                     strDesc = "The device dtm is not fully unloaded. The Cancel button will force an unload. Continue?"
                 Case ERR_NO_PWDO_FOUND

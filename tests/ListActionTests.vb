@@ -174,7 +174,7 @@ Public Class ListActionTests
         Assert.True(ar.AsyncWaitHandle.WaitOne(600))
         Assert.False(m_Host.Project.EndUploadNode(ar))
         Assert.NotNull(Shown("Wollen Sie den Upload abbrechen"))
-        Assert.NotNull(Shown("Der Upload konnte nicht abgebrochen werden"))
+        Assert.NotNull(Shown("Wollen Sie den Upload trotzdem stoppen"))
         Assert.Equal(t, Ids(False))
     End Sub
 #End Region
