@@ -100,9 +100,11 @@ Partial Public Class clsPWBO
             Try
                 ' TryGetValue sets strResult to Nothing on a miss, so it is reset here to make the
                 ' caller get "" rather than Nothing.
-                If Not m_PersDataCol.TryGetValue(param.Result1.Id, strResult) Then
-                    strResult = ""
-                End If
+                SyncLock m_PersDataCol
+                    If Not m_PersDataCol.TryGetValue(param.Result1.Id, strResult) Then
+                        strResult = ""
+                    End If
+                End SyncLock
             Catch ex As Exception
                 err = ex
             End Try

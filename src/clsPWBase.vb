@@ -179,12 +179,13 @@ Public Class clsCatalogueNodeCollection
             ' them. Their element names are not checked.
             element0 = m_Xml.GetFirstElement(CCAT_ROOT & "/Nodes")
             ' Must be set before the first SetState call, since SetState divides by it.
-            Max = m_Xml.ChildNodes.Count()
+            Max = element0.ChildNodes.Count()
             element = m_Xml.GetFirstChildElement(element0)
             Dim pos As Long = 0
             While Not element Is Nothing
                 pos += 1
-                SetState(pos, "")
+                ' A cancel in the progress window ends the read.
+                If Not SetState(pos, "") Then Exit While
                 dobjid = m_Xml.GetInformationByElement(element, CXML_DEVICEOBJECTID)
                 ' A device object id that is not installed on this machine is handled like a
                 ' missing entry. The node is skipped and the rest of the load goes on.
@@ -359,8 +360,9 @@ Public Class clsCatalogueNodeCollection
 
         If retval Then
             'Das Fenster im Vordergrund anzeigen wird gestarted.
-            content = PWPOUiKernel.ShowProgressWindow(Me, "Lade Gerätekatalog")
+            ' Set before the window runs the load, so closing is blocked while it reads.
             m_LoadStarted = True
+            content = PWPOUiKernel.ShowProgressWindow(Me, "Lade Gerätekatalog")
             ' An empty string from the progress window counts as failure.
             retval = (content <> "")
         End If

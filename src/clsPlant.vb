@@ -232,12 +232,16 @@ Public Class clsPlant : Inherits clsPWBase
       ' listeners which one happened.
       RaiseEvent RemovePlantNodeEvent(Me, New PWID.EventArgs.PACTwareEventActionPlantNodeArgs(invokeid, result, Nothing, node))
 
-      node.Dispose()
+      ' Only a removed node is disposed; a vetoed one stays in the plant.
+      If (result) Then
+        node.Dispose()
+      End If
 
       PWDebug.TraceOut()
 
     Catch ex As Exception
       PWDebug.ShowException(ex)
+      result = False
     End Try
 
     Return result
@@ -470,7 +474,7 @@ Public Class clsPlant : Inherits clsPWBase
           result = True
         End If
 
-        If (previous IsNot Nothing) Then
+        If (result And previous IsNot Nothing) Then
           result = Me.m_PlantCollection.Contains(ar.Result2)
           If (result And parent IsNot Nothing) Then
             ' When parent and previous are the same node, previous is dropped, so AddChild
@@ -481,8 +485,6 @@ Public Class clsPlant : Inherits clsPWBase
               result = parent.Children.Contains(ar.Result2)
             End If
           End If
-        Else
-          result = True
         End If
 
         ' A project node, when given, must already be in PWBO.Project.Collection.
@@ -835,7 +837,9 @@ Public Class clsPlant : Inherits clsPWBase
         End If
       Next
 
-      Me.m_PlantCollection = newlist
+      ' The list object is kept, since it is also the lock object.
+      Me.m_PlantCollection.Clear()
+      Me.m_PlantCollection.AddRange(newlist)
     End SyncLock
   End Sub
 

@@ -31,6 +31,7 @@ Public Class clsProgressAction
 	Protected Overrides Function Dispose(disposing As Boolean) As Boolean
 		m_ActionCallback = Nothing
 		m_CallbackData = Nothing
+		If m_PWWindow IsNot Nothing Then RemoveHandler m_PWWindow.UnloadValidEvent, AddressOf Window_UnloadValidEvent
 		m_PWWindow = Nothing
 		Return MyBase.Dispose(disposing)
 	End Function
@@ -154,9 +155,12 @@ Public Class clsProgressAction
 	Public Sub Window_UnloadValidEvent(sender As Object, e As PACTwareEventCancelBaseArgs)
 		Try
 			PWDebug.TraceIn()
-			' A False answer to STOPVALID keeps the window open.
+			' A False answer to STOPVALID keeps the window open; a True one lets it close, and the
+			' next SetState reports the cancel.
 			If Not m_ActionCallback.Invoke(CALLBACK_TYPE.STOPVALID, m_CallbackData) Then
 				DirectCast(e, CancelEventArgs).Cancel = True
+			Else
+				m_PWWindow = Nothing
 			End If
 			PWDebug.TraceOut(Nothing)
 		Catch ex As Exception

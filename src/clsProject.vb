@@ -652,7 +652,7 @@ Public Class clsProject
                         ' from its clipboard parent. That node is looked up by clipboard id in
                         ' parents.
                         For Each clipchild As IPACTwareClipboardNode In catnods
-                            isparent = True
+                            isparent = (clipchild Is clipnode)
                             ' isparent is True only for this first item and is reset to False at
                             ' the end of every pass.
                             If clipchild Is clipnode Then

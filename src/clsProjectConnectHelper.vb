@@ -157,8 +157,7 @@ Friend Class clsProjectConnectHelper
                 End If
             End If
 
-            ' Reached when the list is exhausted or BeginConnect failed. An error from the
-            ' previous node reaches OnFinished only if no further node is started.
+            ' Reached when the list is exhausted or BeginConnect failed.
             If onfinishedrequest Then
                 OnFinished(Me, exception)
             End If
@@ -201,16 +200,17 @@ Friend Class clsProjectConnectHelper
                 If vNd IsNot Nothing Then
                     'complete connect
                     Try
-                        ' A failing EndConnect is captured, so the chain still moves on to the
-                        ' next node.
+                        ' A failing EndConnect is captured and recorded for the final message,
+                        ' so the chain still moves on to the next node.
                         vNd.EndConnect(result)
                     Catch ex As Exception
                         exception = ex
+                        AddError(ex.Message, vNd, False)
                     End Try
 
                     'start next node
                     DirectCast(modGlobalVariables.PWBO.Project, clsProject).OnConnectNode(InvokeId, vNd, exception Is Nothing, exception)
-                    ConnectNextNode(exception)
+                    ConnectNextNode()
                 End If
             End If
             PWDebug.TraceOut(Nothing)

@@ -61,6 +61,7 @@ Public Class ctrlLEDIndicator
         rectangle = New Rectangle(0, 0, CInt(m_Diameter), CInt(m_Diameter))
         rectangle.Offset(CInt(x), CInt(y))
         graphic.FillEllipse(brush, rectangle)
+        brush.Dispose()
         If backgroundflag Then
             brush = New Drawing.SolidBrush(Me.BackColor)
         Else
@@ -70,5 +71,6 @@ Public Class ctrlLEDIndicator
         rectangle = New Rectangle(0, 0, CInt(m_Diameter - 2), CInt(m_Diameter - 2))
         rectangle.Offset(CInt(x + 1), CInt(y + 1))
         graphic.FillEllipse(brush, rectangle)
+        brush.Dispose()
     End Sub
 End Class

@@ -49,7 +49,7 @@ Module modDebug
             Dim m As System.Reflection.MethodBase = StackFrame.GetMethod
 
             If m_DebugActive Then
-                ShowData(PROT_ERROR, Space(m_StackDepth) + "ERROR: " + exp.Message)
+                ShowData(PROT_ERROR, "ERROR: " + exp.Message)
             End If
 
             If Not PWBOError Is Nothing Then

@@ -99,6 +99,11 @@ Public Class ConnectTests
         Assert.Contains("is not connected", msg)
         Assert.True(KernelHost.WaitFor(Function() Reported(ids(1)) IsNot Nothing))
         Assert.False(Reported(ids(1)).Success)
+
+        ' A failed node that others follow in the list is listed too, and the list fails.
+        Assert.False(m_Host.Project.EndConnectNode(Project.BeginConnectNodeList("", {ids(2), ids(0)}, True, True, Nothing, Nothing)))
+        Assert.Equal(PACTwareEnumNodeOnlineState.Connected, State(ids(0)))
+        Assert.Contains(m_Host.Node(ids(2)).Caption & ": ", m_Host.UIKernel.Messages.Last)
     End Sub
 
     <Fact>
@@ -127,6 +132,17 @@ Public Class ConnectTests
         Assert.False(m_Host.Project.EndConnectNode(ar))
         Assert.Equal(PACTwareEnumNodeOnlineState.Offline, State(ids(1)))
         Assert.Equal(PACTwareEnumNodeOnlineState.Offline, State(ids(2)))
+    End Sub
+
+    <Fact>
+    Public Sub ProgressActionReportsTheCancelOnceTheUserClosedItsWindow()
+        Dim action As New PWBO.clsProgressAction(Function(state, data) True, Nothing, "T")
+        action.Max = 2
+        Assert.True(action.Start())
+        Assert.True(action.SetState(1, "a"))
+        Assert.True(Assert.Single(m_Host.UIKernel.Windows).CloseByUser())
+        Assert.False(action.SetState(2, "b"))
+        action.Dispose()
     End Sub
 
     ''' <summary>The colour of the left LED, drawn as the control paints itself; UI thread.</summary>

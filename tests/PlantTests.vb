@@ -106,6 +106,10 @@ Public Class PlantTests
         Assert.Equal("C2,G,C1,A", String.Join(",", asked))
         Assert.Equal("K", Names(Plant.Collection))
         Assert.True(LastTransactionSucceeded())
+
+        ' A removed node is no parent for a new one.
+        Assert.Null(Add(a, Nothing, "X"))
+        Assert.Equal("K", Names(Plant.Collection))
     End Sub
 
     <Fact>
@@ -130,6 +134,7 @@ Public Class PlantTests
         Assert.Same(a, c1.Parent)
         Assert.Equal("C1", Names(a.Children))
         Assert.Same(c1, Plant.GetPlantNode(c1.Id))
+        Assert.False(CType(c1, PWUtil5.clsBase).IsDisposed)
         Assert.False(LastTransactionSucceeded())
     End Sub
 
