@@ -387,13 +387,13 @@ Friend Module modAssemby
         Dim strStartupFunction As String = CStr(clsRegistry.GetRegValue(Microsoft.Win32.Registry.LocalMachine, PACTwareSystemInformation.LocalMachineRegistryPath, registrypath, "OBJECT", ""))
         ' An empty or nonexistent path reports message 210 and returns Nothing.
         If strAssemblyPath = "" Or Not clsFile.FileExist(strAssemblyPath) Then
-            ShowMessage(210, PWID.Enumerations.PACTwareEnumMessageTypes.Err, 0, registrypath + "|" + strAssemblyPath)
+            ShowMessage(ERR_OBJ_NOT_FOUND, PWID.Enumerations.PACTwareEnumMessageTypes.Err, 0, registrypath + "|" + strAssemblyPath)
         Else
             Dim asbID As Assembly
             Try
                 asbID = Assembly.LoadFrom(strAssemblyPath)
             Catch ex As Exception
-                ShowMessage(211, PWID.Enumerations.PACTwareEnumMessageTypes.Err, 0, registrypath + "|" + strAssemblyPath + "|" + ex.Message)
+                ShowMessage(ERR_OBJ_LOAD, PWID.Enumerations.PACTwareEnumMessageTypes.Err, 0, registrypath + "|" + strAssemblyPath + "|" + ex.Message)
                 ' Exit Function returns Nothing here, since objResult has not been assigned.
                 Exit Function
             End Try
@@ -415,7 +415,7 @@ Friend Module modAssemby
                     End If
                 Next
                 If objItf Is Nothing Then
-                    ShowMessage(211, PWID.Enumerations.PACTwareEnumMessageTypes.Err, 0, registrypath + "|" + strAssemblyPath + "|NO PWBO object available in DLL")
+                    ShowMessage(ERR_OBJ_LOAD, PWID.Enumerations.PACTwareEnumMessageTypes.Err, 0, registrypath + "|" + strAssemblyPath + "|NO PWBO object available in DLL")
                 End If
             Else
                 Try
@@ -426,7 +426,7 @@ Friend Module modAssemby
                     ' The message is shown, but the function still returns Nothing rather than
                     ' throwing.
                     If objItf Is Nothing Then
-                        ShowMessage(211, PWID.Enumerations.PACTwareEnumMessageTypes.Err, 0, registrypath + "|" + strAssemblyPath + "|Object <" & asbID.GetName.Name & "." & strStartupFunction & "> not in DLL")
+                        ShowMessage(ERR_OBJ_LOAD, PWID.Enumerations.PACTwareEnumMessageTypes.Err, 0, registrypath + "|" + strAssemblyPath + "|Object <" & asbID.GetName.Name & "." & strStartupFunction & "> not in DLL")
                     End If
                     ' Factory objects are replaced by the object they produce. This applies only
                     ' when OBJECT is set, not to objects found by scanning.
@@ -434,7 +434,7 @@ Friend Module modAssemby
                         objItf = CType(objItf, IPACTwareFactory).FactoryLoadObject
                     End If
                 Catch ex As Exception
-                    ShowMessage(211, PWID.Enumerations.PACTwareEnumMessageTypes.Err, 0, registrypath + "|" + strAssemblyPath + "|" + ex.Message)
+                    ShowMessage(ERR_OBJ_LOAD, PWID.Enumerations.PACTwareEnumMessageTypes.Err, 0, registrypath + "|" + strAssemblyPath + "|" + ex.Message)
                     Exit Function
                 End Try
             End If

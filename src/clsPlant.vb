@@ -225,7 +225,7 @@ Public Class clsPlant : Inherits clsPWBase
         Me.SetChangeFlag(True)
       Else
         'Show the message to the user
-        ShowMessage(220, PWID.Enumerations.PACTwareEnumMessageTypes.EX_CODE_WARNING, 0L, node.Caption)
+        ShowMessage(MSG_DELETE_PLANTNODE_NOT_POSSIBLE, PWID.Enumerations.PACTwareEnumMessageTypes.EX_CODE_WARNING, 0L, node.Caption)
       End If
 
       ' RemovePlantNodeEvent is raised for vetoed and performed removals alike, and result tells

@@ -355,12 +355,12 @@ Public Class clsProject
 
             addnode = Nothing
             verboseflag = param.Result4
-            Dim errorid As Integer = 0
+            Dim errorid As Short = 0
 
             Try
                 ' Diagnosis blocks the add. Its message is shown later only in verbose mode.
                 If PWBO.Diagnosis.Active Then
-                    errorid = 225
+                    errorid = MSG_PROJECTCHANGE_NOTPOSSIBLE_DIAGNOSISACTIVE
                     rvres = False
                 End If
 
@@ -488,7 +488,7 @@ Public Class clsProject
                                 ' errorid is already 225 when diagnosis blocked the add. Any other
                                 ' failure without an exception reports 201.
                                 If errorid = 0 Then
-                                    errorid = 201
+                                    errorid = MSG_ADD_NOTPOSSIBLE
                                 End If
 
                                 Dim itemstring As String
@@ -497,7 +497,7 @@ Public Class clsProject
                                 Else
                                     itemstring = catnod.Name
                                 End If
-                                ShowMessage(CShort(errorid), PACTwareEnumMessageTypes.Exclamation, 0, itemstring)
+                                ShowMessage(errorid, PACTwareEnumMessageTypes.Exclamation, 0, itemstring)
                             ElseIf TypeOf e Is PACTwareExceptionUserMessage Then
                                 PWUtil5.PWDebug.ShowError(catnod, e.Message)
                                 e = Nothing
@@ -573,7 +573,7 @@ Public Class clsProject
                 If PWBO.Diagnosis.Active Then
                     ' Unlike the catalogue add, this message is shown regardless of any verbose
                     ' setting.
-                    ShowMessage(225, PACTwareEnumMessageTypes.Exclamation, 0, "")
+                    ShowMessage(MSG_PROJECTCHANGE_NOTPOSSIBLE_DIAGNOSISACTIVE, PACTwareEnumMessageTypes.Exclamation, 0, "")
                     rvres = False
                 End If
 
@@ -705,7 +705,7 @@ Public Class clsProject
                 ' The message names either the catalogue entry that failed the protocol check or
                 ' the child whose creation returned Nothing.
                 If (Not rvres) AndAlso (parentnodeprotocolerrorcat <> "") Then
-                    ShowMessage(201, PACTwareEnumMessageTypes.Exclamation, 0, parentnodeprotocolerrorcat)
+                    ShowMessage(MSG_ADD_NOTPOSSIBLE, PACTwareEnumMessageTypes.Exclamation, 0, parentnodeprotocolerrorcat)
                 End If
 
             Catch ex As Exception
@@ -1122,7 +1122,7 @@ Public Class clsProject
                 Dim ia As IAsyncResult
 
                 If PWBO.Diagnosis.Active Then
-                    ShowMessage(225, PACTwareEnumMessageTypes.Exclamation, 0, "")
+                    ShowMessage(MSG_PROJECTCHANGE_NOTPOSSIBLE_DIAGNOSISACTIVE, PACTwareEnumMessageTypes.Exclamation, 0, "")
                     rvres = False
                 End If
 
@@ -1262,7 +1262,7 @@ Public Class clsProject
             Try
                 If PWBO.Diagnosis.Active Then
                     If verboseflag Then
-                        ShowMessage(225, PACTwareEnumMessageTypes.Exclamation, 0, "")
+                        ShowMessage(MSG_PROJECTCHANGE_NOTPOSSIBLE_DIAGNOSISACTIVE, PACTwareEnumMessageTypes.Exclamation, 0, "")
                     End If
                     ' Diagnosis makes the remove complete with a user-cancel exception. A message
                     ' is shown only when verbose is set.

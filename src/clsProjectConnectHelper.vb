@@ -38,7 +38,7 @@ Friend Class clsProjectConnectHelper
 
         ' DefaultButton2 makes "No" the default, so pressing Enter does not stop the connect.
         ' Only an explicit Yes allows stopping.
-        If ShowMessage(204, MsgBoxStyle.YesNo Or MsgBoxStyle.Question Or MsgBoxStyle.DefaultButton2, 0, "") = MsgBoxResult.Yes Then
+        If ShowMessage(MSG_STOP_CONNECT, MsgBoxStyle.YesNo Or MsgBoxStyle.Question Or MsgBoxStyle.DefaultButton2, 0, "") = MsgBoxResult.Yes Then
             retval = True
         End If
 
@@ -168,7 +168,7 @@ Friend Class clsProjectConnectHelper
 #Region "implements Language"
     Protected Overrides ReadOnly Property MsgProjectListActionErrorId As Short
         Get
-            Return 228
+            Return MSG_CONNECT_PROJECTLIST_FAILED
         End Get
     End Property
 #End Region

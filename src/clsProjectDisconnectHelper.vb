@@ -53,7 +53,7 @@ Friend Class clsProjectDisconnectHelper
 
         ' DefaultButton2 makes "No" the default, so pressing Enter does not stop the disconnect.
         ' Only an explicit Yes allows stopping.
-        If ShowMessage(215, MsgBoxStyle.YesNo Or MsgBoxStyle.Question Or MsgBoxStyle.DefaultButton2, 0, "") = MsgBoxResult.Yes Then
+        If ShowMessage(MSG_STOP_DISCONNECT, MsgBoxStyle.YesNo Or MsgBoxStyle.Question Or MsgBoxStyle.DefaultButton2, 0, "") = MsgBoxResult.Yes Then
             retval = True
         End If
 
@@ -195,7 +195,7 @@ Friend Class clsProjectDisconnectHelper
 #Region "implements Language"
     Protected Overrides ReadOnly Property MsgProjectListActionErrorId As Short
         Get
-            Return 229
+            Return MSG_DISCONNECT_PROJECTLIST_FAILED
         End Get
     End Property
 #End Region
@@ -242,7 +242,7 @@ Friend Class clsProjectDisconnectHelper
                         ' Yes forces the disconnect on with the next node, No cancels the nodes
                         ' left and finishes.
                         AddError(exception.Message, vNd, False)
-                        If Verbose AndAlso ShowMessage(221, MsgBoxStyle.YesNo Or MsgBoxStyle.Question, 0, exception.Message) <> MsgBoxResult.Yes Then
+                        If Verbose AndAlso ShowMessage(MSG_DISCONNECT_NOT_POSSIBLE, MsgBoxStyle.YesNo Or MsgBoxStyle.Question, 0, exception.Message) <> MsgBoxResult.Yes Then
                             CancelNodesLeft()
                         End If
                         ' With the list emptied this finishes.

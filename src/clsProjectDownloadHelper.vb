@@ -134,7 +134,7 @@ Friend Class clsProjectDownloadHelper
                     exception = BeginNode(vNd, False)
                     onfinishedrequest = exception IsNot Nothing
                     Exit Do
-                ElseIf Verbose AndAlso ShowMessage(205, MsgBoxStyle.YesNo Or MsgBoxStyle.Question, 0, vNd.Caption) = MsgBoxResult.Yes Then
+                ElseIf Verbose AndAlso ShowMessage(MSG_NO_CONNECTION, MsgBoxStyle.YesNo Or MsgBoxStyle.Question, 0, vNd.Caption) = MsgBoxResult.Yes Then
                     exception = BeginNode(vNd, True)
                     onfinishedrequest = exception IsNot Nothing
                     Exit Do
@@ -236,19 +236,19 @@ Friend Class clsProjectDownloadHelper
 #Region "implements Language"
     Protected Overridable ReadOnly Property MsgStopId As Short
         Get
-            Return 206
+            Return MSG_STOP_DOWNLOAD
         End Get
     End Property
 
     Protected Overridable ReadOnly Property MsgStopNotPossibleId As Short
         Get
-            Return 218
+            Return MSG_STOP_DOWNLOAD_NOT_POSSIBLE
         End Get
     End Property
 
     Protected Overrides ReadOnly Property MsgProjectListActionErrorId As Short
         Get
-            Return 227
+            Return MSG_DOWNLOAD_PROJECTLIST_FAILED
         End Get
     End Property
 #End Region

@@ -132,7 +132,7 @@ Friend Class clsProjectRemoveNodeHelper
                 ' Progress advances by every node taken, skipped ones included.
                 IncrementProgress(nodecount, vNd.Caption)
 
-                If Verbose AndAlso ShowMessage(202, MsgBoxStyle.YesNo Or MsgBoxStyle.Question, 0, vNd.Caption) <> MsgBoxResult.Yes Then
+                If Verbose AndAlso ShowMessage(MSG_REMOVE_MODULE, MsgBoxStyle.YesNo Or MsgBoxStyle.Question, 0, vNd.Caption) <> MsgBoxResult.Yes Then
                     OnCancelNode(vNd)
                 Else
                     Dim ex As Exception = Nothing
@@ -183,7 +183,7 @@ Friend Class clsProjectRemoveNodeHelper
 #Region "implements Language"
     Protected Overrides ReadOnly Property MsgProjectListActionErrorId As Short
         Get
-            Return 203
+            Return MSG_DELETE_NOT_POSSIBLE
         End Get
     End Property
 #End Region

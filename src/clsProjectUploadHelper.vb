@@ -52,19 +52,19 @@ Friend Class clsProjectUploadHelper
 #Region "implements Language"
     Protected Overrides ReadOnly Property MsgStopId As Short
         Get
-            Return 214
+            Return MSG_STOP_UPLOAD
         End Get
     End Property
 
     Protected Overrides ReadOnly Property MsgStopNotPossibleId As Short
         Get
-            Return 219
+            Return MSG_STOP_UPLOAD_NOT_POSSIBLE
         End Get
     End Property
 
     Protected Overrides ReadOnly Property MsgProjectListActionErrorId As Short
         Get
-            Return 226
+            Return MSG_UPLOAD_PROJECTLIST_FAILED
         End Get
     End Property
 #End Region
