@@ -240,20 +240,18 @@ Public Class clsProject
     Private Function IsValidParent(ByVal catalognod As IPACTwareCatalogueNode, ByVal parentnod As IPACTwareProjectNode) As Boolean
         Dim rv As Boolean = False
 
-        Dim parentreq As ReadOnlyCollection(Of PACTwareProtocol) = Nothing, childsup As ReadOnlyCollection(Of PACTwareProtocol) = Nothing
+        Dim childreq As ReadOnlyCollection(Of PACTwareProtocol) = Nothing, parentsup As ReadOnlyCollection(Of PACTwareProtocol) = Nothing
 
         If parentnod Is Nothing Then
             'to project
             rv = catalognod.RequiredProtocols.Count = 0
         Else
-            parentreq = catalognod.RequiredProtocols
-            ' childsup holds the parent's supported protocols and parentreq the child's required
-            ' ones.
-            childsup = parentnod.CatalogueObject.SupportedProtocols
+            childreq = catalognod.RequiredProtocols
+            parentsup = parentnod.CatalogueObject.SupportedProtocols
             rv = False
-            For i As Integer = 0 To childsup.Count - 1
-                For j As Integer = 0 To parentreq.Count - 1
-                    If childsup(i).Id = parentreq(j).Id Then
+            For i As Integer = 0 To parentsup.Count - 1
+                For j As Integer = 0 To childreq.Count - 1
+                    If parentsup(i).Id = childreq(j).Id Then
                         rv = True
                         Exit For
                     End If
@@ -413,7 +411,7 @@ Public Class clsProject
 
                     'Check protocol match between catalogue node (child) and parent
                     If rvres Then
-                        Dim chla As Integer = 0
+                        Dim checkcount As Integer = 0
                         ' Tries at most two parents. First it tests the requested parent, or the
                         ' project root when none was given. If that fails it climbs Parents(0),
                         ' skipping invisible ancestors, and tests the first visible ancestor or
@@ -421,13 +419,13 @@ Public Class clsProject
                         ' parent G is visible, so G is tested next. parentnod ends as the accepted
                         ' parent, which BeginCreateNode then receives.
                         Do
-                            ' chla is 0 only on the first pass, so the requested parent is always
-                            ' tested. A rejected invisible ancestor leaves chla at 1, which keeps
-                            ' the climb going.
-                            rvres = (chla = 0)
+                            ' checkcount is 0 only on the first pass, so the requested parent is
+                            ' always tested. A rejected invisible ancestor leaves checkcount at 1,
+                            ' which keeps the climb going.
+                            rvres = (checkcount = 0)
                             If Not rvres Then rvres = parentnod Is Nothing
                             If Not rvres Then rvres = parentnod.Visible
-                            If rvres Then chla += 1
+                            If rvres Then checkcount += 1
                             If rvres Then
                                 rvres = IsValidParent(catnod, parentnod)
                                 If rvres Then Exit Do
@@ -443,7 +441,7 @@ Public Class clsProject
                                     parentnod = Nothing
                                 End If
                             End If
-                        Loop While (chla < 2)
+                        Loop While (checkcount < 2)
                     End If
 
                     If rvres Then
@@ -603,14 +601,14 @@ Public Class clsProject
                             'to project
                             rvres = catnod.RequiredProtocols.Count = 0
                         Else
-                            Dim parentreq As ReadOnlyCollection(Of PACTwareProtocol) = Nothing, childsup As ReadOnlyCollection(Of PACTwareProtocol) = Nothing
+                            Dim childreq As ReadOnlyCollection(Of PACTwareProtocol) = Nothing, parentsup As ReadOnlyCollection(Of PACTwareProtocol) = Nothing
 
-                            parentreq = catnod.RequiredProtocols
-                            childsup = parentnod.CatalogueObject.SupportedProtocols
+                            childreq = catnod.RequiredProtocols
+                            parentsup = parentnod.CatalogueObject.SupportedProtocols
                             rvres = False
-                            For i As Integer = 0 To childsup.Count - 1
-                                For j As Integer = 0 To parentreq.Count - 1
-                                    If childsup(i).Id = parentreq(j).Id Then
+                            For i As Integer = 0 To parentsup.Count - 1
+                                For j As Integer = 0 To childreq.Count - 1
+                                    If parentsup(i).Id = childreq(j).Id Then
                                         rvres = True
                                         Exit For
                                     End If
@@ -634,7 +632,7 @@ Public Class clsProject
 
                     Dim isparent As Boolean, ia As IAsyncResult
                     If rvres Then
-                        Dim catnods As New List(Of IPACTwareClipboardNode)
+                        Dim clipnodes As New List(Of IPACTwareClipboardNode)
                         Dim parents As New Hashtable
                         Dim parentnode As IPACTwareProjectNode, addnod As IPACTwareProjectNode
 
@@ -645,13 +643,13 @@ Public Class clsProject
 
                         addnods = New List(Of IPACTwareProjectNode)
 
-                        catnods.Add(clipnode)
-                        AddToClipCol(catnods, clipnode)
-                        ' catnods is in parent-before-child order. The first item is created under
+                        clipnodes.Add(clipnode)
+                        AddToClipCol(clipnodes, clipnode)
+                        ' clipnodes is in parent-before-child order. The first item is created under
                         ' parentnod, and each later item is created under the project node made
                         ' from its clipboard parent. That node is looked up by clipboard id in
                         ' parents.
-                        For Each clipchild As IPACTwareClipboardNode In catnods
+                        For Each clipchild As IPACTwareClipboardNode In clipnodes
                             isparent = (clipchild Is clipnode)
                             ' isparent is True only for this first item and is reset to False at
                             ' the end of every pass.
