@@ -369,7 +369,7 @@ Public Class clsCatalogueState
 
 End Class
 
-Friend Module modAssemby
+Friend Module modAssembly
 
     ''' <summary>
     ''' Load Object and execute initialize

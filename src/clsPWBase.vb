@@ -224,7 +224,7 @@ Public Class clsCatalogueNodeCollection
             TraceOut()
 
         Catch ex As Exception
-            ShowExeption(ex)
+            ShowException(ex)
             Try
                 ' m_PWWindow is Nothing after OnUnload, so Unload can fail here. That failure
                 ' is ignored so the exception reported is the one from the read.
@@ -455,7 +455,7 @@ Public Class clsDOCollection
                 retval = m_Collection.Count
                 TraceOut()
             Catch ex As Exception
-                ShowExeption(ex)
+                ShowException(ex)
             End Try
 
             Return retval
@@ -468,12 +468,12 @@ Public Class clsDOCollection
         Try
             TraceIn()
             ' A string index is looked up as a key and a number as a 1-based position. An
-            ' unknown key or a bad position is reported through ShowExeption and yields
+            ' unknown key or a bad position is reported through ShowException and yields
             ' Nothing.
             retval = CType(m_Collection.Item(index), IPACTwareDevice)
             TraceOut()
         Catch ex As Exception
-            ShowExeption(ex)
+            ShowException(ex)
         End Try
 
         Return retval

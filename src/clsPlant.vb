@@ -726,7 +726,7 @@ Public Class clsPlant : Inherits clsPWBase
 
 #Region " Remove "
 
-  Private Sub ActionrRemovePlantNode(ByVal state As Object)
+  Private Sub ActionRemovePlantNode(ByVal state As Object)
     Try
       PWDebug.TraceIn()
 
@@ -786,13 +786,13 @@ Public Class clsPlant : Inherits clsPWBase
       ByVal state As Object _
   ) As IAsyncResult Implements Interfaces.IPACTwarePlant.BeginRemovePlantNode
 
-    ' AsyncResult(Of Boolean) must match the DirectCast in ActionrRemovePlantNode and
+    ' AsyncResult(Of Boolean) must match the DirectCast in ActionRemovePlantNode and
     ' EndActionBool.
     Dim ar As ActionParameterResult1(Of IPACTwarePlantNode) = _
         New ActionParameterResult1(Of IPACTwarePlantNode) _
             (New AsyncResult(Of Boolean)(callback, state), invokeid, node)
 
-    Return AsyncResultFactory.StartAction(ar, AddressOf Me.ActionrRemovePlantNode)
+    Return AsyncResultFactory.StartAction(ar, AddressOf Me.ActionRemovePlantNode)
   End Function
 
   Public Function EndRemovePlantNode(ByVal asyncResult As IAsyncResult) As Boolean Implements Interfaces.IPACTwarePlant.EndRemovePlantNode

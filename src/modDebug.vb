@@ -37,12 +37,12 @@ Module modDebug
     ''' exception anzeigen
     ''' </summary>
     ''' <param name="exp">exception</param>
-    Public Sub ShowExeption(ByVal exp As Exception)
-        ' Any failure while reporting is swallowed, so ShowExeption never throws into the caller's
+    Public Sub ShowException(ByVal exp As Exception)
+        ' Any failure while reporting is swallowed, so ShowException never throws into the caller's
         ' catch block.
         Try
 
-            ' Frame 1 is the method that called ShowExeption, so the report names the method that
+            ' Frame 1 is the method that called ShowException, so the report names the method that
             ' caught the error, not this one.
             Dim StackFrame As New System.Diagnostics.StackFrame(1)
             Dim ok As Boolean = True
@@ -79,7 +79,7 @@ Module modDebug
 
         End Try
 
-    End Sub ' ShowExeption
+    End Sub ' ShowException
 
     ''' <summary>
     ''' trace-Data ausgeben
