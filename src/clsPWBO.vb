@@ -68,7 +68,7 @@ Partial Public Class clsPWBO
             RaiseEvent RemoveActionProviderEvent(Me, New PACTwareEventActionBaseArgs(param.InvokeId, blnResult, err))
             If Not err Is Nothing Then
                 ' On failure the async result is completed with the exception instead of a value.
-                CType(asyncResult, AsyncResultNoResult).SetAsCompleted(err, False)
+                asyncResult.SetAsCompleted(err, False)
             Else
                 asyncResult.SetAsCompleted(blnResult, False)
             End If
@@ -113,7 +113,7 @@ Partial Public Class clsPWBO
             ' reported as not found. The returned string is "" in both cases.
             RaiseEvent GetPersistentDataEvent(Me, New PACTwareEventActionPersistentDataArgs(param.InvokeId, Not strResult = "", err, strResult))
             If Not err Is Nothing Then
-                CType(asyncResult, AsyncResultNoResult).SetAsCompleted(err, False)
+                asyncResult.SetAsCompleted(err, False)
             Else
                 asyncResult.SetAsCompleted(strResult, False)
             End If
@@ -158,7 +158,7 @@ Partial Public Class clsPWBO
             End Try
             RaiseEvent SetPersistentDataEvent(Me, New PACTwareEventActionBaseArgs(param.InvokeId, blnResult, err))
             If Not err Is Nothing Then
-                CType(asyncResult, AsyncResultNoResult).SetAsCompleted(err, False)
+                asyncResult.SetAsCompleted(err, False)
             Else
                 asyncResult.SetAsCompleted(blnResult, False)
             End If
@@ -337,8 +337,7 @@ Public Class clsCatalogueState
         ' while "abc;1" and "abc" are visible.
         m_Hashkey = clsStringUtil.NextString(line, ";")
         If m_Hashkey <> "" Then
-            Dim dummy As String = clsStringUtil.NextString(line, ";")
-            If dummy = "0" Then
+            If clsStringUtil.NextString(line, ";") = "0" Then
                 m_Visible = False
             End If
         End If

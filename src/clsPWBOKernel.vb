@@ -246,7 +246,7 @@ Partial Public Class clsPWBO
             End Try
             RaiseEvent AddActionProviderEvent(Me, New PACTwareEventActionBaseArgs(param.InvokeId, blnResult, err))
             If Not err Is Nothing Then
-                CType(asyncResult, AsyncResultNoResult).SetAsCompleted(err, False)
+                asyncResult.SetAsCompleted(err, False)
             Else
                 asyncResult.SetAsCompleted(blnResult, False)
             End If

@@ -97,9 +97,7 @@ Public Class clsPlant : Inherits clsPWBase
     ' The loop walks backwards because RemoveSinglePlantNode takes entries out of
     ' m_PlantCollection, and that would shift the indices still to visit. The scan stops at the
     ' first Nothing entry.
-    Dim count As Integer = Me.m_PlantCollection.Count - 1
-
-    For i As Integer = count To 0 Step -1
+    For i As Integer = Me.m_PlantCollection.Count - 1 To 0 Step -1
       Dim planode As IPACTwarePlantNode = Me.m_PlantCollection(i)
 
       If (planode Is Nothing) Then
@@ -197,8 +195,6 @@ Public Class clsPlant : Inherits clsPWBase
     Try
       PWDebug.TraceIn()
 
-      Dim id As String = node.Id
-
       result = True
       Dim evntargs As PWID.EventArgs.PACTwareEventRemovePlantNodeValidArgs = _
         New PWID.EventArgs.PACTwareEventRemovePlantNodeValidArgs(invokeid, node)
@@ -215,7 +211,7 @@ Public Class clsPlant : Inherits clsPWBase
       If (result) Then
         Dim parent As clsPlantNode = CType(node.Parent, clsPlantNode)
         If parent IsNot Nothing Then
-          CType(node.Parent, clsPlantNode).RemoveChild(node)
+          parent.RemoveChild(node)
         End If
 
         SyncLock (Me.m_PlantCollection)

@@ -69,7 +69,7 @@ Public Class clsProgressAction
 			Dim ar As IAsyncResult = Nothing
 			' With progress display, START runs from Window_Loaded once the window exists. A
 			' non-empty result from EndShowProgressWindow means success.
-			ar = PWPOUiKernel.BeginShowProgressWindow(clsGuid.GetGuid(False), DirectCast(Me, IPACTwareDescriptor), m_Title, AddressOf Window_Loaded, Nothing, Nothing)
+			ar = PWPOUiKernel.BeginShowProgressWindow(clsGuid.GetGuid(False), Me, m_Title, AddressOf Window_Loaded, Nothing, Nothing)
 			If ar IsNot Nothing Then
 				res = PWPOUiKernel.EndShowProgressWindow(ar) <> ""
 			End If
@@ -98,7 +98,7 @@ Public Class clsProgressAction
 			Dim pc As Single = 0
 			If m_showpercentProgress Then
 				' Max must be set first. For example, Value 50 with Max 200 gives 25 percent.
-				pc = CSng((Value / m_MaxVal * 100.0R))
+				pc = CSng(Value / m_MaxVal * 100.0R)
 			End If
 			If m_PWWindow IsNot Nothing Then
 				m_PWWindow.BeginProgress(pc, statestr, Nothing, Nothing)

@@ -135,7 +135,6 @@ Public Class clsProject
             For Each arg As PACTwareEventActionProjectNodeArgs In projectloaddeferredcallbackcol
                 OnAddProjectNodeEvent(arg)
             Next
-            projectloaddeferredcallbackcol = Nothing
         End If
     End Sub
 
@@ -351,7 +350,6 @@ Public Class clsProject
             param = DirectCast(state, PWUtil5.ActionParameterResult4(Of String, String, Boolean, Boolean))
             ascres = CType(param.AsyncResult, PWUtil5.AsyncResult(Of String))
 
-            addnode = Nothing
             verboseflag = param.Result4
             Dim errorid As Short = 0
 

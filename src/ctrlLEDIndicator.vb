@@ -47,10 +47,7 @@ Public Class ctrlLEDIndicator
     End Sub
 
     Private Sub ctrlLEDIndicator_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles MyBase.Paint
-        Dim gr As Drawing.Graphics
-
-        gr = e.Graphics
-        Redraw(gr)
+        Redraw(e.Graphics)
     End Sub
 
     Private Sub DrawLED(ByVal graphic As Drawing.Graphics, ByVal x As Long, ByVal y As Long, ByVal backgroundflag As Boolean)
