@@ -234,9 +234,9 @@ Public Class clsCatalogueStateRestore
             ' The file name is appended directly, so CommonAppSettingsPath must end with a path
             ' separator.
             If File.Exists(PACTwareSystemInformation.CommonAppSettingsPath & CCAT_STATE_FILE) Then
-                Dim readline As StreamReader = New StreamReader(PACTwareSystemInformation.CommonAppSettingsPath & CCAT_STATE_FILE)
-                While Not readline.EndOfStream
-                    Dim line As String = readline.ReadLine
+                Dim reader As StreamReader = New StreamReader(PACTwareSystemInformation.CommonAppSettingsPath & CCAT_STATE_FILE)
+                While Not reader.EndOfStream
+                    Dim line As String = reader.ReadLine
                     Dim catstate As New clsCatalogueState(line)
                     ' Only hidden entries are kept, so lines marked visible or with an empty key
                     ' are dropped on load.
@@ -244,7 +244,7 @@ Public Class clsCatalogueStateRestore
                         Me.m_CatalogueNotVisibleCol.Add(catstate, catstate.Hashkey)
                     End If
                 End While
-                readline.Close()
+                reader.Close()
             End If
             PWDebug.TraceOut()
         Catch ex As Exception
@@ -383,14 +383,14 @@ Friend Module modAssembly
         ' A PATH value may start with $(PACTwarePath). For example, "$(PACTwarePath)\X.dll"
         ' becomes the install path followed by "\X.dll".
         strAssemblyPath = Replace(strAssemblyPath, "$(PACTwarePath)", PACTwareSystemInformation.Path)
-        Dim strStartupFunction As String = CStr(clsRegistry.GetRegValue(Microsoft.Win32.Registry.LocalMachine, PACTwareSystemInformation.LocalMachineRegistryPath, registrypath, "OBJECT", ""))
+        Dim strObjectName As String = CStr(clsRegistry.GetRegValue(Microsoft.Win32.Registry.LocalMachine, PACTwareSystemInformation.LocalMachineRegistryPath, registrypath, "OBJECT", ""))
         ' An empty or nonexistent path reports message 210 and returns Nothing.
         If strAssemblyPath = "" Or Not clsFile.FileExist(strAssemblyPath) Then
             ShowMessage(ERR_OBJ_NOT_FOUND, PWID.Enumerations.PACTwareEnumMessageTypes.Err, 0, registrypath + "|" + strAssemblyPath)
         Else
-            Dim asbID As Assembly
+            Dim objAssembly As Assembly
             Try
-                asbID = Assembly.LoadFrom(strAssemblyPath)
+                objAssembly = Assembly.LoadFrom(strAssemblyPath)
             Catch ex As Exception
                 ShowMessage(ERR_OBJ_LOAD, PWID.Enumerations.PACTwareEnumMessageTypes.Err, 0, registrypath + "|" + strAssemblyPath + "|" + ex.Message)
                 ' Exit Function returns Nothing here, since objResult has not been assigned.
@@ -400,12 +400,12 @@ Friend Module modAssembly
             Dim objItf As Object = Nothing
             ' Without an OBJECT value, the first type in GetTypes order that implements the named
             ' interface is used. Types whose construction throws are skipped.
-            If strStartupFunction = "" Then
+            If strObjectName = "" Then
                 'Welches Objekt ist in Registry nicht vermerkt ---> all durchsuchen
-                For Each objtyp In asbID.GetTypes()
+                For Each objtyp In objAssembly.GetTypes()
                     Try
                         If Not objtyp.GetInterface(objecttype) Is Nothing Then
-                            objItf = asbID.CreateInstance(objtyp.FullName)
+                            objItf = objAssembly.CreateInstance(objtyp.FullName)
                         End If
                     Catch ex As Exception
                     End Try
@@ -421,11 +421,11 @@ Friend Module modAssembly
                     ' The type name is the assembly's simple name plus OBJECT. For example,
                     ' assembly "Foo" with OBJECT "Bar" gives "Foo.Bar". OBJECT must not repeat
                     ' that namespace.
-                    objItf = asbID.CreateInstance(asbID.GetName.Name & "." & strStartupFunction)
+                    objItf = objAssembly.CreateInstance(objAssembly.GetName.Name & "." & strObjectName)
                     ' The message is shown, but the function still returns Nothing rather than
                     ' throwing.
                     If objItf Is Nothing Then
-                        ShowMessage(ERR_OBJ_LOAD, PWID.Enumerations.PACTwareEnumMessageTypes.Err, 0, registrypath + "|" + strAssemblyPath + "|Object <" & asbID.GetName.Name & "." & strStartupFunction & "> not in DLL")
+                        ShowMessage(ERR_OBJ_LOAD, PWID.Enumerations.PACTwareEnumMessageTypes.Err, 0, registrypath + "|" + strAssemblyPath + "|Object <" & objAssembly.GetName.Name & "." & strObjectName & "> not in DLL")
                     End If
                     ' Factory objects are replaced by the object they produce. This applies only
                     ' when OBJECT is set, not to objects found by scanning.

@@ -171,16 +171,16 @@ Public Class clsCatalogueNodeCollection
             ' adding to them.
             m_CatalogueNodeCol = New clsCollection
 
-            Dim element0 As XmlElement
+            Dim nodeselement As XmlElement
             Dim element As XmlElement
             Dim dobjid As String
 
             ' The nodes are the children of PACTwareCatalogue/Nodes, as SaveCatalogue writes
             ' them. Their element names are not checked.
-            element0 = m_Xml.GetFirstElement(CCAT_ROOT & "/Nodes")
+            nodeselement = m_Xml.GetFirstElement(CCAT_ROOT & "/Nodes")
             ' Must be set before the first SetState call, since SetState divides by it.
-            Max = element0.ChildNodes.Count()
-            element = m_Xml.GetFirstChildElement(element0)
+            Max = nodeselement.ChildNodes.Count()
+            element = m_Xml.GetFirstChildElement(nodeselement)
             Dim pos As Long = 0
             While Not element Is Nothing
                 pos += 1
