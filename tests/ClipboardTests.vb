@@ -1,4 +1,4 @@
-' Jobs 6 and 7: copy a node tree to the clipboard, read it back, clear it; paste a clipboard tree.
+' Copy a node tree to the clipboard, read it back, clear it; paste a clipboard tree.
 Imports System.Linq
 Imports DevObj = DeviceObject.clsDeviceObject
 

@@ -1,4 +1,4 @@
-' Jobs 8, 19 and 20: connect one node or a list, the progress window, the changed-data dialog.
+' Connect one node or a list, the progress window, the changed-data dialog.
 Imports System.Collections.Concurrent
 Imports DO_ = DeviceObject.clsDeviceObject
 

@@ -1,4 +1,4 @@
-' Jobs 1-4, 16 and 21: the kernel's start, persistent data, load-action providers, catalogue, changed flag and name, messages.
+' The kernel's start, persistent data, load-action providers, catalogue, changed flag and name, messages.
 Imports Microsoft.Win32
 
 Public Class KernelTests

@@ -1,4 +1,4 @@
-' Jobs 9, 10, 11, 14: disconnect, download, upload and remove project nodes, one node or a list.
+' Disconnect, download, upload and remove project nodes, one node or a list.
 Imports System.Collections.Concurrent
 Imports PWID.Exceptions
 Imports DO_ = DeviceObject.clsDeviceObject
@@ -46,7 +46,7 @@ Public Class ListActionTests
         Return m_Host.UIKernel.Messages.FirstOrDefault(Function(m) m.Contains(fragment))
     End Function
 
-#Region "Job 9: disconnect"
+#Region "Disconnect"
     <Fact>
     Public Sub DisconnectOfANodeDisconnectsItsChildrenFirst()
         Dim t As String() = Tree(True)
@@ -115,7 +115,7 @@ Public Class ListActionTests
     End Sub
 #End Region
 
-#Region "Jobs 10, 11: download, upload"
+#Region "Download, upload"
     <Fact>
     Public Sub DownloadOfAConnectedNodeWithChildrenDownloadsEach()
         Dim t As String() = Tree(True)
@@ -179,7 +179,7 @@ Public Class ListActionTests
     End Sub
 #End Region
 
-#Region "Job 14: remove"
+#Region "Remove"
     <Fact>
     Public Sub RemoveTakesTheChildrenAlongAndEndsTheTransaction()
         Dim t As String() = Tree()

@@ -1,4 +1,4 @@
-' Job 18: plant nodes through IPACTwarePlant: add, move, remove (veto, children first), find, changed flag, tree order before a save.
+' Plant nodes through IPACTwarePlant: add, move, remove (veto, children first), find, changed flag, tree order before a save.
 Imports System.Collections.Concurrent
 Imports PWID.Exceptions
 

@@ -1,4 +1,4 @@
-' Jobs 5, 12, 13, 15 and 17: add from the catalogue, exchange, move, find nodes, the device object's own node changes.
+' Add from the catalogue, exchange, move, find nodes, the device object's own node changes.
 Imports System.Collections.Concurrent
 Imports System.Linq
 Imports DeviceObject
