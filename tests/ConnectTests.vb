@@ -1,6 +1,6 @@
 ' Connect one node or a list, the progress window, the changed-data dialog.
 Imports System.Collections.Concurrent
-Imports DO_ = DeviceObject.clsDeviceObject
+Imports DevObj = DeviceObject.clsDeviceObject
 
 Public Class ConnectTests
     Implements IDisposable
@@ -41,13 +41,13 @@ Public Class ConnectTests
 
     ''' <summary>A communication node with two HART devices; the ids, root first.</summary>
     Private Function Tree() As String()
-        Dim comm As String = m_Host.AddNode("", DO_.CatalogueIdHARTCommunication)
-        Return {comm, m_Host.AddNode(comm, DO_.CatalogueIdHARTDeviceA), m_Host.AddNode(comm, DO_.CatalogueIdHARTDeviceB)}
+        Dim comm As String = m_Host.AddNode("", DevObj.CatalogueIdHARTCommunication)
+        Return {comm, m_Host.AddNode(comm, DevObj.CatalogueIdHARTDeviceA), m_Host.AddNode(comm, DevObj.CatalogueIdHARTDeviceB)}
     End Function
 
     ''' <summary>Starts a slow list connect of the tree and waits for its progress window.</summary>
     Private Function StartSlow(ByVal ids() As String) As IAsyncResult
-        DO_.Delay = 600
+        DevObj.Delay = 600
         Dim ar As IAsyncResult = Project.BeginConnectNodeList("", ids, False, True, Nothing, Nothing)
         Assert.True(KernelHost.WaitFor(Function() m_Host.UIKernel.Windows.Count = 1))
         Return ar
@@ -70,8 +70,8 @@ Public Class ConnectTests
     <Fact>
     Public Sub ConnectWithChildrenWithoutWindowConnectsTheWholeTree()
         Dim ids() As String = Tree()
-        Dim gateway As String = m_Host.AddNode(ids(0), DO_.CatalogueIdGateway)
-        Dim profibus As String = m_Host.AddNode(gateway, DO_.CatalogueIdProfibusDevice)
+        Dim gateway As String = m_Host.AddNode(ids(0), DevObj.CatalogueIdGateway)
+        Dim profibus As String = m_Host.AddNode(gateway, DevObj.CatalogueIdProfibusDevice)
         Assert.True(m_Host.Project.EndConnectNode(m_Host.Project.BeginConnectNode("", ids(0), True, False, Nothing, Nothing)))
         For Each id As String In ids.Concat({gateway, profibus})
             Assert.Equal(PACTwareEnumNodeOnlineState.Connected, State(id))

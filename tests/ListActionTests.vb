@@ -1,7 +1,7 @@
 ' Disconnect, download, upload and remove project nodes, one node or a list.
 Imports System.Collections.Concurrent
 Imports PWID.Exceptions
-Imports DO_ = DeviceObject.clsDeviceObject
+Imports DevObj = DeviceObject.clsDeviceObject
 
 Public Class ListActionTests
     Implements IDisposable
@@ -31,9 +31,9 @@ Public Class ListActionTests
 
     ''' <summary>A communication root, a gateway under it and a Profibus device under that; connected when asked.</summary>
     Private Function Tree(Optional connect As Boolean = False) As String()
-        Dim comm As String = m_Host.AddNode("", DO_.CatalogueIdHARTCommunication)
-        Dim gw As String = m_Host.AddNode(comm, DO_.CatalogueIdGateway)
-        Dim pd As String = m_Host.AddNode(gw, DO_.CatalogueIdProfibusDevice)
+        Dim comm As String = m_Host.AddNode("", DevObj.CatalogueIdHARTCommunication)
+        Dim gw As String = m_Host.AddNode(comm, DevObj.CatalogueIdGateway)
+        Dim pd As String = m_Host.AddNode(gw, DevObj.CatalogueIdProfibusDevice)
         If connect Then Assert.True(m_Host.Project.EndConnectNode(m_Host.Project.BeginConnectNode("", comm, True, False, Nothing, Nothing)))
         Return {comm, gw, pd}
     End Function
@@ -80,9 +80,9 @@ Public Class ListActionTests
     <Fact>
     Public Sub DeviceRefusalAsks221AndNoStopsTheRest229ListsTheErrors()
         Dim t As String() = Tree()
-        Dim pd2 As String = m_Host.AddNode(m_Host.AddNode(t(0), DO_.CatalogueIdGateway), DO_.CatalogueIdProfibusDevice)
+        Dim pd2 As String = m_Host.AddNode(m_Host.AddNode(t(0), DevObj.CatalogueIdGateway), DevObj.CatalogueIdProfibusDevice)
         Prj.EndConnectNodeList(Prj.BeginConnectNodeList("", {t(0)}, True, False, Nothing, Nothing))
-        Dim dev As DO_ = CType(m_Host.Kernel.DeviceObjectCollection(0), DO_)
+        Dim dev As DevObj = CType(m_Host.Kernel.DeviceObjectCollection(0), DevObj)
         AddHandler m_Host.Project.DisconnectNodeEvent, Sub(s, e)
                                                            m_Events.Enqueue(e)
                                                            If m_Events.Count = 1 Then dev.MoveNode(m_Host.Node(If(e.ProjectNode.Id = pd2, t(2), pd2)), e.ProjectNode.Parents(0))
@@ -102,7 +102,7 @@ Public Class ListActionTests
     Public Sub CancelDisconnectCancelsTheNodesLeft()
         Dim t As String() = Tree(True)
         AddHandler m_Host.Project.DisconnectNodeEvent, AddressOf Collect
-        DO_.Delay = 300
+        DevObj.Delay = 300
         Dim ar As IAsyncResult = m_Host.Project.BeginDisconnectNode("i", t(0), False, Nothing, Nothing)
         Assert.True(KernelHost.WaitFor(Function() m_Events.Count = 1))
         Assert.True(m_Host.Project.CancelDisconnect(ar))
@@ -127,8 +127,8 @@ Public Class ListActionTests
 
     <Fact>
     Public Sub DownloadOfAnOfflineNodeAsks205YesConnectsNoFailsAndWithoutVerboseFails()
-        Dim a As String = m_Host.AddNode("", DO_.CatalogueIdHARTCommunication)
-        Dim b As String = m_Host.AddNode("", DO_.CatalogueIdHARTCommunication)
+        Dim a As String = m_Host.AddNode("", DevObj.CatalogueIdHARTCommunication)
+        Dim b As String = m_Host.AddNode("", DevObj.CatalogueIdHARTCommunication)
         AddHandler m_Host.Project.DownloadNodeEvent, AddressOf Collect
         m_Host.UIKernel.SetNextAnswer(PACTwareEnumMessageReturn.Yes)
         m_Host.UIKernel.SetNextAnswer(PACTwareEnumMessageReturn.No)
@@ -150,7 +150,7 @@ Public Class ListActionTests
     <Fact>
     Public Sub UploadUploadsConnectedNodesAndLists226ForTheFailedOnes()
         Dim t As String() = Tree(True)
-        Dim off As String = m_Host.AddNode("", DO_.CatalogueIdHARTCommunication)
+        Dim off As String = m_Host.AddNode("", DevObj.CatalogueIdHARTCommunication)
         AddHandler m_Host.Project.UploadNodeEvent, AddressOf Collect
         m_Host.UIKernel.SetNextAnswer(PACTwareEnumMessageReturn.No)
         Assert.False(Prj.EndUploadNodeList(Prj.BeginUploadNodeList("i", {t(1), off}, False, True, Nothing, Nothing)))
@@ -163,7 +163,7 @@ Public Class ListActionTests
     Public Sub ClosingTheUploadWindowAsks214And219AndStopsWithoutWaiting()
         Dim t As String() = Tree(True)
         AddHandler m_Host.Project.UploadNodeEvent, AddressOf Collect
-        DO_.Delay = 1000
+        DevObj.Delay = 1000
         Dim n As Integer = m_Host.UIKernel.Windows.Count
         Dim ar As IAsyncResult = m_Host.Project.BeginUploadNode("i", t(0), True, True, Nothing, Nothing)
         Assert.True(KernelHost.WaitFor(Function() m_Host.UIKernel.Windows.Count > n))
