@@ -21,16 +21,16 @@ Public Class ctrlLEDIndicator
 
     Private Sub Redraw(ByVal graphic As Drawing.Graphics)
         Dim intWidth As Long
-        Dim IntHeight As Long
+        Dim intHeight As Long
 
-        IntHeight = Me.Height
+        intHeight = Me.Height
         intWidth = Me.Width
         Try
             graphic.Clear(Me.BackColor)
             ' With Width 32, Height 24 and diameter 10: left x = (16-10)/2-2 = 1, right x =
             ' (16+10)/2+2 = 15, both y = 12-5 = 7.
-            DrawLED(graphic, CLng(((intWidth / 2 - m_Diameter) / 2) - 2), CLng(IntHeight / 2 - m_Diameter / 2), m_ToggleFlag)
-            DrawLED(graphic, CLng((intWidth / 2 + m_Diameter) / 2 + 2), CLng(IntHeight / 2 - m_Diameter / 2), Not m_ToggleFlag)
+            DrawLED(graphic, CLng(((intWidth / 2 - m_Diameter) / 2) - 2), CLng(intHeight / 2 - m_Diameter / 2), m_ToggleFlag)
+            DrawLED(graphic, CLng((intWidth / 2 + m_Diameter) / 2 + 2), CLng(intHeight / 2 - m_Diameter / 2), Not m_ToggleFlag)
         Catch ex As Exception
             ' Swallow
         End Try

@@ -9,7 +9,7 @@ Public Class ctrlProgress
     ''' </summary>
     Private m_Cancel As Boolean = False
 
-#Region " Initalize "
+#Region " Initialize "
     Public Sub New()
         MyBase.New()
 
