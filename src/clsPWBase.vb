@@ -266,7 +266,7 @@ Public Class clsCatalogueNodeCollection
 
         ' Opens PACTWARE.CAT for writing and replaces any existing file. A Nothing encoding
         ' gives UTF-8. Errors in this method are not caught and reach the caller.
-        Dim XmWr As New Xml.XmlTextWriter(PACTware.CommonAppSettingsPath & "PACTWARE.CAT", Nothing)
+        Dim XmWr As New Xml.XmlTextWriter(PACTware.CommonAppSettingsPath & CPACTWARE_CATALOGUE_FILE, Nothing)
         XmWr.Formatting = Formatting.Indented
         XmWr.Indentation = 2
 
@@ -334,12 +334,12 @@ Public Class clsCatalogueNodeCollection
 
         Dim accessControl As System.Security.AccessControl.FileSecurity
 
-        accessControl = System.IO.File.GetAccessControl(PACTware.CommonAppSettingsPath & "PACTWARE.CAT")
+        accessControl = System.IO.File.GetAccessControl(PACTware.CommonAppSettingsPath & CPACTWARE_CATALOGUE_FILE)
         accessControl.AddAccessRule(New System.Security.AccessControl.FileSystemAccessRule(ntaccount, System.Security.AccessControl.FileSystemRights.FullControl, System.Security.AccessControl.AccessControlType.Allow))
         ' Grants the built-in Users group full control so every user account can rewrite the
         ' catalogue, not only the account that created it. The file must already be closed,
         ' which is why this step comes after XmWr.Close.
-        System.IO.File.SetAccessControl(PACTware.CommonAppSettingsPath & "PACTWARE.CAT", accessControl)
+        System.IO.File.SetAccessControl(PACTware.CommonAppSettingsPath & CPACTWARE_CATALOGUE_FILE, accessControl)
     End Sub
 
     Friend Function LoadCatalogue() As Boolean
@@ -348,7 +348,7 @@ Public Class clsCatalogueNodeCollection
 
         m_Xml = New clsXml
         Try
-            m_Xml.Load(PACTware.CommonAppSettingsPath & "PACTWARE.CAT")
+            m_Xml.Load(PACTware.CommonAppSettingsPath & CPACTWARE_CATALOGUE_FILE)
         Catch ex As Exception
             retval = False
         End Try
@@ -374,7 +374,7 @@ Public Class clsCatalogueNodeCollection
 
     Public Overrides ReadOnly Property IPACTwareDescriptor_id() As String
         Get
-            Return "{3BB26ABA-F49F-4264-B610-39E402402986}"
+            Return CCLASSID_PWCAT
         End Get
     End Property
 
@@ -431,7 +431,7 @@ Public Class clsDOCollection
 
     Public Overrides ReadOnly Property IPACTwareDescriptor_id() As String
         Get
-            Return "{F670AFB6-B6C9-4beb-8CAE-C5064DE6F3A0}"
+            Return CCLASSID_DOCOL
         End Get
     End Property
 #End Region
