@@ -21,7 +21,7 @@ Public Class clsProgressAction
 	End Enum
 
 	Public Sub New(callback As clsProgressAction.ActionCallback, data As Object, title As String, Optional showpercentprogress As Boolean = True, Optional verbose As Boolean = True)
-		m_showpercentProgress = showpercentprogress
+		m_ShowPercentProgress = showpercentprogress
 		m_ActionCallback = callback
 		m_CallbackData = data
 		m_Title = title
@@ -47,7 +47,7 @@ Public Class clsProgressAction
 		End Get
 	End Property
 
-	Private m_showpercentProgress As Boolean
+	Private m_ShowPercentProgress As Boolean
 	Private m_ActionCallback As ActionCallback
 	Private m_CallbackData As Object
 	Private m_Title As String
@@ -96,7 +96,7 @@ Public Class clsProgressAction
 		m_CurrentVal = Value
 		If m_Verbose Then
 			Dim pc As Single = 0
-			If m_showpercentProgress Then
+			If m_ShowPercentProgress Then
 				' Max must be set first. For example, Value 50 with Max 200 gives 25 percent.
 				pc = CSng(Value / m_MaxVal * 100.0R)
 			End If
